@@ -12,7 +12,7 @@ Partial Public Class ExcelReports
     Friend WithEvents SaveDialog As System.Windows.Forms.SaveFileDialog
     Friend WithEvents rbSaveAs As DevExpress.XtraSpreadsheet.UI.SpreadsheetCommandBarButtonItem
 
-    Private ZoomFac As Integer
+    Private ZoomFac As Integer = 100
 
 #Region "  Export  "
 

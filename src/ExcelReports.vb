@@ -24,7 +24,7 @@ Partial Public Class ExcelReports
     Friend WithEvents rbHelp As DevExpress.XtraBars.BarButtonItem
     Friend WithEvents rbBrowseHelp As DevExpress.XtraBars.BarButtonItem
 
-    Private Sub rbNewReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbNewReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbNewReport.ItemClick
 
         If frmRptWizard.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Me.Cursor = Cursors.WaitCursor
@@ -160,7 +160,7 @@ Partial Public Class ExcelReports
 
     End Sub
 
-    Private Sub rbSaveSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbSaveSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbSaveSetup.ItemClick
 
         If Trim(RptConn) <> "" And Trim(RptSQL) <> "" Then
             ' Setup file layout is connection|SQL|title, so none of the parts may contain "|".
@@ -191,7 +191,7 @@ Partial Public Class ExcelReports
 
     End Sub
 
-    Private Sub rbLoadSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbLoadSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbLoadSetup.ItemClick
         OpenSetup()
     End Sub
 
@@ -258,11 +258,11 @@ Partial Public Class ExcelReports
         End If
     End Sub
 
-    Private Sub rbSaveReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbSaveReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbSaveReport.ItemClick
         SaveFileAS()
     End Sub
 
-    Private Sub rbPageSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbPageSetup_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbPageSetup.ItemClick
         PrintSetup()
     End Sub
 
@@ -369,7 +369,7 @@ Partial Public Class ExcelReports
         End Try
     End Sub
 
-    Private Sub rbOpenReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
+    Private Sub rbOpenReport_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles rbOpenReport.ItemClick
         FileOpen()
     End Sub
 
