@@ -40,8 +40,8 @@ Partial Public Class ExcelReports
     ''' <summary>
     ''' Fills FNames from index 1 with the comma-separated select list. The loop stops at 99, and
     ''' one last field can be added after it, so the caller's array must allow index 100. For
-    ''' "SELECT a.Name, b.City FROM t" this gives FNames(1) = " a.Name", FNames(2) = "b.City " and
-    ''' FCount = 2. Only the first entry keeps its leading space.
+    ''' "SELECT a.Name, b.City FROM t" this gives FNames(1) = "a.Name", FNames(2) = "b.City" and
+    ''' FCount = 2.
     ''' </summary>
     Private Sub GetFields(ByVal strSQL As String, ByVal FNames() As String, ByRef FCount As Integer)
         ' Position 7 is the first character after the six letters of "SELECT", so the keyword
@@ -56,9 +56,8 @@ Partial Public Class ExcelReports
             intPos = InStr(strSelect, ",")
             If intPos > 0 Then
                 FCount = FCount + 1
-                ' Each entry is taken before the remaining text is trimmed, so spaces around a
-                ' name can stay in it.
-                FNames(FCount) = Mid(strSelect, 1, intPos - 1)
+                ' Each entry is trimmed, so no spaces around a name stay in it.
+                FNames(FCount) = Trim(Mid(strSelect, 1, intPos - 1))
                 strSelect = Trim(Mid(strSelect, intPos + 1, Len(strSelect)))
             End If
         Loop

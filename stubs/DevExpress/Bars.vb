@@ -77,6 +77,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public ReadOnly Pages As New List(Of RibbonPage)
 
         Public Sub New()
+            MyBase.New()
             LayoutStyle = ToolStripLayoutStyle.Flow
         End Sub
 

@@ -1,0 +1,68 @@
+Imports System.Reflection
+Imports DevExpress.XtraBars
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The control in a window, and a user who clicks its items and answers the dialogs they open.</summary>
+Public Class Ui
+    Public ReadOnly Control As New Reports.ExcelReports
+    ''' <summary>Each message box shown, as "caption: text".</summary>
+    Public ReadOnly Messages As New List(Of String)
+    Private ReadOnly window As New Form
+
+    Public Sub New()
+        window.Controls.Add(Control)
+        window.Show()
+    End Sub
+
+    ''' <summary>Clicks the item. Each file dialog gets the next answer (Nothing cancels); any other form goes to onForm.</summary>
+    Public Sub Click(item As BarItem, Optional answers As String() = Nothing, Optional onForm As Action(Of Form) = Nothing)
+        Dim queue As New Queue(Of String)(If(answers, {}))
+        Dim seen As New Dictionary(Of Form, Integer)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot window AndAlso x.Visible).ToList()
+                    seen(f) = If(seen.ContainsKey(f), seen(f) + 1, 1)
+                    If seen(f) < 3 Then Continue For ' let the form settle first
+                    timer.Stop()
+                    Select Case f.GetType.Name
+                        Case "MessageBoxForm"
+                            Messages.Add(f.Text & ": " & Field(f, "msgbox_text").ToString)
+                            f.Close()
+                        Case "DialogForm" ' a file dialog
+                            Dim answer = queue.Dequeue()
+                            If answer Is Nothing Then
+                                CType(f.CancelButton, Button).PerformClick()
+                            Else
+                                CType(Field(Field(f, "owner"), "fileNameComboBox"), ComboBox).Text = answer
+                                CType(f.AcceptButton, Button).PerformClick()
+                            End If
+                        Case Else
+                            onForm(f)
+                    End Select
+                    timer.Start()
+                Next
+            End Sub
+        timer.Start()
+        item.PerformClick()
+        timer.Dispose()
+    End Sub
+
+    Private Shared Function Field(target As Object, name As String) As Object
+        Dim type = target.GetType()
+        Do Until type.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance) IsNot Nothing
+            type = type.BaseType
+        Loop
+        Return type.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
+    End Function
+
+    Public Shared Function TempFile(name As String) As String
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "reports-tests")
+        IO.Directory.CreateDirectory(folder)
+        Dim path = IO.Path.Combine(folder, name)
+        IO.File.Delete(path)
+        Return path
+    End Function
+End Class
