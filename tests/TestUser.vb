@@ -5,7 +5,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>The control in a window, and a user who clicks its items and answers the dialogs they open.</summary>
-Public Class Ui
+Public Class TestUser
     Public ReadOnly Control As New Reports.ExcelReports
     ''' <summary>Each message box shown, as "caption: text".</summary>
     Public ReadOnly Messages As New List(Of String)
@@ -16,17 +16,22 @@ Public Class Ui
         window.Show()
     End Sub
 
-    ''' <summary>Clicks the item. Each file dialog gets the next answer (Nothing cancels); any other form goes to onForm.</summary>
     Public Sub Click(item As BarItem, Optional answers As String() = Nothing, Optional onForm As Action(Of Form) = Nothing)
+        Run(AddressOf item.PerformClick, answers, onForm)
+    End Sub
+
+    ''' <summary>Runs act. Each file dialog gets the next answer (Nothing cancels), each message box is noted
+    ''' and closed, any other form goes to onForm.</summary>
+    Public Sub Run(act As Action, Optional answers As String() = Nothing, Optional onForm As Action(Of Form) = Nothing)
         Dim queue As New Queue(Of String)(If(answers, {}))
         Dim seen As New Dictionary(Of Form, Integer)
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
-                For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot window AndAlso x.Visible).ToList()
+                ' Host windows are plain forms; each dialog is answered once, after it has settled.
+                For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType() IsNot GetType(Form) AndAlso x.Visible).ToList()
                     seen(f) = If(seen.ContainsKey(f), seen(f) + 1, 1)
-                    If seen(f) < 3 Then Continue For ' let the form settle first
-                    timer.Stop()
+                    If seen(f) <> 3 Then Continue For
                     Select Case f.GetType.Name
                         Case "MessageBoxForm"
                             Messages.Add(f.Text & ": " & Field(f, "msgbox_text").ToString)
@@ -42,13 +47,26 @@ Public Class Ui
                         Case Else
                             onForm(f)
                     End Select
-                    timer.Start()
                 Next
             End Sub
         timer.Start()
-        item.PerformClick()
+        act()
         timer.Dispose()
     End Sub
+
+    ''' <summary>Fills the first worksheet from its top left corner, a line a row, cells parted by "|".</summary>
+    Public Sub Fill(ParamArray lines As String())
+        For row = 0 To lines.Length - 1
+            Dim cells = lines(row).Split("|"c)
+            For column = 0 To cells.Length - 1
+                Control.SS1.Document.Worksheets(0).Cells(row, column).Value = cells(column)
+            Next
+        Next
+    End Sub
+
+    Public Function Text(row As Integer, column As Integer) As String
+        Return Control.SS1.Document.Worksheets(0).Cells(row, column).Value.ToString
+    End Function
 
     Private Shared Function Field(target As Object, name As String) As Object
         Dim type = target.GetType()
