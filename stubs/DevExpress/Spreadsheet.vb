@@ -98,7 +98,8 @@ Namespace DevExpress.Spreadsheet
         Public ReadOnly Name As String
         Public ReadOnly ActiveView As New WorksheetView
         Public ReadOnly ColumnWidths As New Dictionary(Of Integer, Double)
-        Public Selection As Range
+        ''' <summary>Gives the selected range, or Nothing; the control that shows the sheet sets it.</summary>
+        Public SelectionSource As Func(Of Range)
         ''' <summary>Rows and columns that any cell was made in, for the grid.</summary>
         Public GridRows, GridColumns As Integer
         Private ReadOnly store As New Dictionary(Of Long, Cell)
@@ -154,7 +155,8 @@ Namespace DevExpress.Spreadsheet
 
         Public Function GetSelectedRanges() As IList(Of Range)
             Dim ranges As New List(Of Range)
-            If Selection IsNot Nothing Then ranges.Add(Selection)
+            Dim selection = SelectionSource?.Invoke()
+            If selection IsNot Nothing Then ranges.Add(selection)
             Return ranges
         End Function
     End Class

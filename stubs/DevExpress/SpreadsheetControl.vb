@@ -24,6 +24,7 @@ Namespace DevExpress.XtraSpreadsheet
         End Property
 
         Private Sub Sync() Handles Document.Changed
+            Sheet.SelectionSource = AddressOf SelectedRange
             ColumnCount = Math.Max(Sheet.GridColumns, 10)
             RowCount = Math.Max(Sheet.GridRows, 30)
             For Each pair In Sheet.ColumnWidths
@@ -51,13 +52,12 @@ Namespace DevExpress.XtraSpreadsheet
             If c.Alignment.Horizontal = SpreadsheetHorizontalAlignment.Center Then e.CellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
         End Sub
 
-        ''' <summary>The selected cells, as one range from the top left to the bottom right, become the sheet's selection.</summary>
-        Protected Overrides Sub OnSelectionChanged(e As EventArgs)
-            MyBase.OnSelectionChanged(e)
+        ''' <summary>The selected cells, as one range from the top left to the bottom right.</summary>
+        Private Function SelectedRange() As Range
             Dim cells = SelectedCells.Cast(Of DataGridViewCell)()
-            Sheet.Selection = If(cells.Any, New Range(cells.Min(Function(c) c.RowIndex), cells.Min(Function(c) c.ColumnIndex),
+            Return If(cells.Any, New Range(cells.Min(Function(c) c.RowIndex), cells.Min(Function(c) c.ColumnIndex),
                                                       cells.Max(Function(c) c.RowIndex), cells.Max(Function(c) c.ColumnIndex)), Nothing)
-        End Sub
+        End Function
 
         Public Sub SaveDocumentAs()
             Using dialog As New SaveFileDialog With {.Filter = "Excel Workbook (*.xlsx)|*.xlsx", .AddExtension = True}
