@@ -51,7 +51,19 @@ Namespace DevExpress.Spreadsheet
     End Class
 
     Public Class WorksheetView
-        Public Property Zoom As Integer = 100
+        Private ReadOnly workbook As IWorkbook
+        Private zoomFactor As Integer = 100
+        Public Sub New(workbook As IWorkbook)
+            Me.workbook = workbook
+        End Sub
+        Public Property Zoom As Integer
+            Get
+                Return zoomFactor
+            End Get
+            Set(value As Integer)
+                zoomFactor = value : workbook.OnChanged()
+            End Set
+        End Property
         Public Property Orientation As PageOrientation
     End Class
 
@@ -96,7 +108,7 @@ Namespace DevExpress.Spreadsheet
     Public Class Worksheet
         Public ReadOnly Workbook As IWorkbook
         Public ReadOnly Name As String
-        Public ReadOnly ActiveView As New WorksheetView
+        Public ReadOnly ActiveView As WorksheetView
         Public ReadOnly ColumnWidths As New Dictionary(Of Integer, Double)
         ''' <summary>Gives the selected range, or Nothing; the control that shows the sheet sets it.</summary>
         Public SelectionSource As Func(Of Range)
@@ -105,7 +117,7 @@ Namespace DevExpress.Spreadsheet
         Private ReadOnly store As New Dictionary(Of Long, Cell)
 
         Public Sub New(workbook As IWorkbook, name As String)
-            Me.Workbook = workbook : Me.Name = name
+            Me.Workbook = workbook : Me.Name = name : ActiveView = New WorksheetView(workbook)
         End Sub
 
         Public ReadOnly Property Index As Integer

@@ -25,16 +25,17 @@ Namespace DevExpress.XtraSpreadsheet
 
         Private Sub Sync() Handles Document.Changed
             Sheet.SelectionSource = AddressOf SelectedRange
+            If Sheet.ActiveView.Zoom <> shownZoom Then
+                shownZoom = Sheet.ActiveView.Zoom
+                DefaultCellStyle.Font = New Font(Font.FontFamily, 8.25F * shownZoom / 100)
+                RowTemplate.Height = CInt(22 * shownZoom / 100)
+                RowCount = 0 ' the rows are made again at the new height
+            End If
             ColumnCount = Math.Max(Sheet.GridColumns, 10)
             RowCount = Math.Max(Sheet.GridRows, 30)
             For Each pair In Sheet.ColumnWidths
                 Columns(pair.Key).Width = CInt(pair.Value * 7 * shownZoom / 100)
             Next
-            If Sheet.ActiveView.Zoom <> shownZoom Then
-                shownZoom = Sheet.ActiveView.Zoom
-                DefaultCellStyle.Font = New Font(Font.FontFamily, 8.25F * shownZoom / 100)
-                RowTemplate.Height = CInt(22 * shownZoom / 100)
-            End If
             Invalidate()
         End Sub
 
