@@ -112,7 +112,7 @@ Partial Public Class ExcelReports
             ' This counts first-row cells that are numeric or blank. The chart is refused when
             ' that count covers every selected column. With 4 columns, a count of 4 aborts, so at
             ' least one first-row cell must hold text.
-            If IsNumeric(ws.Cells(CellRow1, j).Value) Then
+            If IsNumeric(ws.Cells(CellRow1, j).Value.ToString) Then
                 NumberOfTextItems += 1
             ElseIf Trim(ws.Cells(CellRow1, j).Value.ToString) = "" Then
                 NumberOfTextItems += 1

@@ -47,8 +47,8 @@ Partial Public Class ExcelReports
         ' Position 7 is the first character after the six letters of "SELECT", so the keyword
         ' itself is skipped.
         Dim strSelect As String = Mid(strSQL, 7, Len(strSQL))
-        Dim intPos As Short = InStr(strSelect, "FROM")
-        ' Everything from the first "FROM" on is dropped, which leaves only the column list.
+        Dim intPos As Short = InStr(1, strSelect, "FROM", CompareMethod.Text)
+        ' The first "FROM", in any letter case, and all after it are dropped, leaving the column list.
         strSelect = Mid(strSelect, 1, intPos - 1)
 
         FCount = 0
@@ -97,6 +97,7 @@ Partial Public Class ExcelReports
             rdr = cmd.ExecuteReader
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Show Report (Open Reader)", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            conn.Close()
             Return
         End Try
 
@@ -108,8 +109,7 @@ Partial Public Class ExcelReports
         ' Field lists are 1-based and sheet columns 0-based, hence intCol - 1. Row 0 holds the
         ' headers.
         For intCol = 1 To FCount
-            ' Only the text after the first "." is used, so "a.Name" becomes "Name" for the header
-            ' and for the reader lookup.
+            ' Only the text after the first "." is used, so "a.Name" becomes "Name" for the header.
             If InStr(CoReportFields(intCol), ".") > 0 Then
                 intPos = InStr(CoReportFields(intCol), ".")
                 FldName = Mid(CoReportFields(intCol), intPos + 1, Len(CoReportFields(intCol)))
@@ -129,7 +129,8 @@ Partial Public Class ExcelReports
             Do While rdr.Read
                 ' Data starts on row 1, below the header row.
                 intRow = intRow + 1
-                For intCol = 1 To FCount
+                ' Values are read by position, as an entry such as "Name AS N" or "*" names no column.
+                For intCol = 1 To rdr.FieldCount
                     If InStr(CoReportFields(intCol), ".") > 0 Then
                         intPos = InStr(CoReportFields(intCol), ".")
                         FldName = Mid(CoReportFields(intCol), intPos + 1, Len(CoReportFields(intCol)))
@@ -137,13 +138,13 @@ Partial Public Class ExcelReports
                         FldName = CoReportFields(intCol)
                     End If
                     ' Null values leave their cell empty.
-                    If Not IsDBNull(rdr(FldName)) Then
+                    If Not IsDBNull(rdr(intCol - 1)) Then
                         ' Values that read as dates are written as short-date text. All other
                         ' values are written as their ToString text.
-                        If IsDate(rdr(FldName)) Then
-                            CType(ws.Cells(intRow, intCol - 1), Range).Value = FormatDateTime(rdr(FldName), DateFormat.ShortDate)
+                        If IsDate(rdr(intCol - 1)) Then
+                            CType(ws.Cells(intRow, intCol - 1), Range).Value = FormatDateTime(rdr(intCol - 1), DateFormat.ShortDate)
                         Else
-                            CType(ws.Cells(intRow, intCol - 1), Range).Value = rdr(FldName).ToString
+                            CType(ws.Cells(intRow, intCol - 1), Range).Value = rdr(intCol - 1).ToString
                         End If
                     End If
                 Next
@@ -206,8 +207,8 @@ Partial Public Class ExcelReports
             Dim OpenFile As String = OpenDialog.FileName
             Try
                 Dim fs As FileStream = File.Open(OpenFile, FileMode.Open, FileAccess.Read)
-                ' VB array bounds are upper indexes, so this buffer holds 1025 bytes.
-                Dim buffer As Byte() = New Byte(1024) {}
+                ' VB array bounds are upper indexes, so this buffer holds the whole file.
+                Dim buffer As Byte() = New Byte(CInt(fs.Length) - 1) {}
                 Dim stringData As String = ""
                 Dim fileEncoder As New UTF8Encoding(True)
                 Do While fs.Read(buffer, 0, buffer.Length) > 0
@@ -235,8 +236,8 @@ Partial Public Class ExcelReports
     End Sub
 
     ''' <summary>
-    ''' A part is taken only when a "|" follows it. Any part without one leaves the earlier value of
-    ''' that field unchanged.
+    ''' The connection and SQL are taken only when a "|" follows them, else they keep their earlier
+    ''' value. The title is the rest, up to any further "|".
     ''' </summary>
     Private Sub BreakupFileString(ByVal SavedFile As String)
         Dim intPos As Integer = InStr(SavedFile, "|")
@@ -249,9 +250,8 @@ Partial Public Class ExcelReports
             RptSQL = Mid(SavedFile, 1, intPos - 1)
             SavedFile = Mid(SavedFile, intPos + 1, Len(SavedFile))
         End If
-        intPos = InStr(SavedFile, "|")
+        intPos = InStr(SavedFile & "|", "|")
         If intPos > 0 Then
-            ' The title is read only when a third "|" follows it.
             RptTitle = Mid(SavedFile, 1, intPos - 1)
             SavedFile = Mid(SavedFile, intPos + 1, Len(SavedFile))
         End If
@@ -285,13 +285,13 @@ Partial Public Class ExcelReports
     End Sub
 
     ''' <summary>
-    ''' The workbook is always written as OpenXml, whatever extension or filter was chosen.
+    ''' The Web Page filter writes the first worksheet as HTML. Any other choice writes OpenXml.
     ''' FileMode.Create replaces an existing file.
     ''' </summary>
     Private Sub SaveTheFile(ByVal SaveFileName As String)
         Dim wb As IWorkbook = SS1.Document
         Using stream As New FileStream(SaveFileName, FileMode.Create, FileAccess.ReadWrite)
-            wb.SaveDocument(stream, DocumentFormat.OpenXml)
+            If SaveDialog.FilterIndex = 4 Then wb.ExportToHtml(stream, 0) Else wb.SaveDocument(stream, DocumentFormat.OpenXml)
         End Using
     End Sub
 
@@ -357,6 +357,7 @@ Partial Public Class ExcelReports
                     Else
                         If InStr(FileName, ".ss") Then
                         End If
+                        Throw New NotSupportedException("This file format cannot be opened: " & FileName)
                     End If
                 End If
             End If
@@ -406,6 +407,7 @@ Partial Public Class ExcelReports
                     MessageBox.Show(ex.Message & vbCrLf & vbCrLf & SaveDialog.FileName, "Launch Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             Catch ex As Exception
+                MessageBox.Show(ex.Message, "Export PDF", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
 
         End If

@@ -44,6 +44,8 @@ Public Class ReportJobs
 
         ui.Click(ui.Control.rbNewReport, onForm:=Wizard("SELECT Sales.Name, Sales.Amount FROM Sales"))
         Assert.Equal({"Name", "Amount", "Apples", "120", ""}, {ui.Text(0, 0), ui.Text(0, 1), ui.Text(1, 0), ui.Text(1, 1), ui.Text(1, 2)})
+        ui.Click(ui.Control.rbNewReport, onForm:=Wizard("select Name AS Fruit, Amount from Sales"))
+        Assert.Equal({"Apples", "120"}, {ui.Text(1, 0), ui.Text(1, 1)})
         Assert.Empty(ui.Messages)
     End Sub
 

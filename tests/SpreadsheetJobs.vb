@@ -20,6 +20,9 @@ Public Class SpreadsheetJobs
         Dim missing = TestUser.TempFile("missing.rxml")
         ui.Run(Sub() ui.Control.GetType().GetMethod("OpenFile", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ui.Control, {missing}))
         Assert.Equal({"Open File: File does not exist: " & missing}, ui.Messages)
+        Dim old = TestUser.TempFile("old.xls")
+        IO.File.WriteAllText(old, "")
+        ui.Click(ui.Control.rbOpenReport, {old})
         Assert.Equal(path, ui.Control.sbFileName.Caption)
     End Sub
 
@@ -32,6 +35,9 @@ Public Class SpreadsheetJobs
         Dim reader As New TestUser
         reader.Click(reader.Control.rbOpenReport, {path})
         Assert.Equal({"Name", "Amount", "Apples", "12"}, {reader.Text(0, 0), reader.Text(0, 1), reader.Text(1, 0), reader.Text(1, 1)})
+        ui.Control.SaveDialog.FilterIndex = 4 ' Web Page
+        ui.Control.GetType().GetMethod("SaveTheFile", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ui.Control, {path})
+        Assert.Contains("<td>Apples</td>", IO.File.ReadAllText(path))
     End Sub
 
     <Fact>

@@ -50,8 +50,11 @@ Public Class TestUser
                 Next
             End Sub
         timer.Start()
-        act()
-        timer.Dispose()
+        Try
+            act()
+        Finally
+            timer.Dispose()
+        End Try
     End Sub
 
     ''' <summary>Fills the first worksheet from its top left corner, a line a row, cells parted by "|".</summary>
