@@ -131,12 +131,6 @@ Partial Public Class ExcelReports
                 intRow = intRow + 1
                 ' Values are read by position, as an entry such as "Name AS N" or "*" names no column.
                 For intCol = 1 To rdr.FieldCount
-                    If InStr(CoReportFields(intCol), ".") > 0 Then
-                        intPos = InStr(CoReportFields(intCol), ".")
-                        FldName = Mid(CoReportFields(intCol), intPos + 1, Len(CoReportFields(intCol)))
-                    Else
-                        FldName = CoReportFields(intCol)
-                    End If
                     ' Null values leave their cell empty.
                     If Not IsDBNull(rdr(intCol - 1)) Then
                         ' Values that read as dates are written as short-date text. All other
