@@ -90,22 +90,22 @@ Partial Public Class ExcelReports
         ' this is important because a chart requires numeric information
         Dim wb As IWorkbook = Me.SS1.Document
         Dim ws As Worksheet = wb.Worksheets(0)
-        Dim bJustStrings As Boolean = False
+        Dim bHasNumbers As Boolean = False
         Dim s As String
 
         For i = CellRow1 To CellRow2
             For j = CellColumn1 To CellColumn2
                 s = ws.Cells(i, j).Value.ToString
-                ' bJustStrings turns True as soon as any cell in the range is numeric.
-                If IsNumeric(s) Then bJustStrings = True
+                ' bHasNumbers turns True as soon as any cell in the range is numeric.
+                If IsNumeric(s) Then bHasNumbers = True
             Next
         Next
-        If Not bJustStrings Then
+        If Not bHasNumbers Then
             MessageBox.Show("No numeric information selected to base chart on", "Create Chart", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Exit Sub
         End If
 
-        Dim NumberOfTextItems As Integer = 0
+        Dim NumberOfNonTextItems As Integer = 0
         ' next, we must verify that all but one of the cells in each column contains a number
         ' the one item that does not contain a number must contain "Text"
         For j = CellColumn1 To CellColumn2
@@ -113,12 +113,12 @@ Partial Public Class ExcelReports
             ' that count covers every selected column. With 4 columns, a count of 4 aborts, so at
             ' least one first-row cell must hold text.
             If IsNumeric(ws.Cells(CellRow1, j).Value.ToString) Then
-                NumberOfTextItems += 1
+                NumberOfNonTextItems += 1
             ElseIf Trim(ws.Cells(CellRow1, j).Value.ToString) = "" Then
-                NumberOfTextItems += 1
+                NumberOfNonTextItems += 1
             End If
         Next
-        If NumberOfTextItems - 1 >= CellColumn2 - CellColumn1 Then
+        If NumberOfNonTextItems - 1 >= CellColumn2 - CellColumn1 Then
             MessageBox.Show("The information you selected will not correctly buid a chart. Action Aborted", "Create Chart", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Exit Sub
         End If
