@@ -175,9 +175,6 @@ Partial Public Class ExcelReports
         For i = 1 To Points
             ChartSeries(i) = New Series("Series" & Str(i), ViewType.Bar)
         Next i
-        Dim s1 As String = "Nature Colors"
-        Dim s2 As String = "Nature Colors"
-        s2 = "Northern Lights"
         Dim strX As String = ""
         cntr = 0
         Try
@@ -231,7 +228,7 @@ Partial Public Class ExcelReports
         Try
             With frmChart.Chart1
                 .AppearanceName = "Nature Colors"
-                .PaletteName = s2
+                .PaletteName = "Northern Lights"
                 .PaletteBaseColorNumber = 5
                 .Series.Clear()
                 For j = 1 To Points

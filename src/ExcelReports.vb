@@ -117,7 +117,7 @@ Partial Public Class ExcelReports
                 FldName = CoReportFields(intCol)
             End If
             If Trim(FldName) <> "" Then
-                CType(ws.Cells(0, intCol - 1), Range).Value = Trim(FldName)
+                ws.Cells(0, intCol - 1).Value = Trim(FldName)
                 Dim c As Cell = ws.Cells(0, intCol - 1)
                 c.Font.FontStyle = SpreadsheetFontStyle.Bold
                 c.Font.UnderlineType = UnderlineType.Single
@@ -136,9 +136,9 @@ Partial Public Class ExcelReports
                         ' Values that read as dates are written as short-date text. All other
                         ' values are written as their ToString text.
                         If IsDate(rdr(intCol - 1)) Then
-                            CType(ws.Cells(intRow, intCol - 1), Range).Value = FormatDateTime(rdr(intCol - 1), DateFormat.ShortDate)
+                            ws.Cells(intRow, intCol - 1).Value = FormatDateTime(rdr(intCol - 1), DateFormat.ShortDate)
                         Else
-                            CType(ws.Cells(intRow, intCol - 1), Range).Value = rdr(intCol - 1).ToString
+                            ws.Cells(intRow, intCol - 1).Value = rdr(intCol - 1).ToString
                         End If
                     End If
                 Next
@@ -198,9 +198,8 @@ Partial Public Class ExcelReports
         End With
         If OpenDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             Me.Cursor = Cursors.WaitCursor
-            Dim OpenFile As String = OpenDialog.FileName
             Try
-                Dim fs As FileStream = File.Open(OpenFile, FileMode.Open, FileAccess.Read)
+                Dim fs As FileStream = File.Open(OpenDialog.FileName, FileMode.Open, FileAccess.Read)
                 ' VB array bounds are upper indexes, so this buffer holds the whole file.
                 Dim buffer As Byte() = New Byte(CInt(fs.Length) - 1) {}
                 Dim stringData As String = ""
@@ -273,8 +272,7 @@ Partial Public Class ExcelReports
             .FilterIndex = FileType
         End With
         If SaveDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            Dim SavedFileName As String = SaveDialog.FileName
-            SaveTheFile(SavedFileName)
+            SaveTheFile(SaveDialog.FileName)
         End If
     End Sub
 
