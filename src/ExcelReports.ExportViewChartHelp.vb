@@ -265,9 +265,3 @@ Partial Public Class ExcelReports
 #End Region
 
 End Class
-
-
-Namespace C1.C1Preview
-    Friend Class ImageAlign
-    End Class
-End Namespace

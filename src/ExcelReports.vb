@@ -347,8 +347,6 @@ Partial Public Class ExcelReports
                             wb.LoadDocument(stream, DocumentFormat.OpenXml)
                         End Using
                     Else
-                        If InStr(FileName, ".ss") Then
-                        End If
                         Throw New NotSupportedException("This file format cannot be opened: " & FileName)
                     End If
                 End If
